@@ -80,10 +80,10 @@ Public Class GEQonlineUpdate
                     ' The no-update string is "NONEWUPDATE##code##link##version", so index 2
                     ' is the link. Empty entries are dropped, so this index holds only while
                     ' code and link are non-empty.
-                    Return updatelink.Split(GEQonline.SEP, StringSplitOptions.RemoveEmptyEntries)(2)
+                    Return updatelink.Split({GEQonline.SEP}, StringSplitOptions.RemoveEmptyEntries)(2)
                 Else
                     ' On success the string is "link##version", so index 0 is the link.
-                    Return updatelink.Split(GEQonline.SEP, StringSplitOptions.RemoveEmptyEntries)(0)
+                    Return updatelink.Split({GEQonline.SEP}, StringSplitOptions.RemoveEmptyEntries)(0)
                 End If
 
             Else
