@@ -16,7 +16,7 @@ done
 certs=$here/certs
 if [ ! -f "$certs/server.pfx" ]; then
   mkdir -p "$certs"
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=IxreLin stub CA" \
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=IxreLin stub CA $(date +%s%N)" \
     -keyout "$certs/ca.key" -out "$certs/ca.pem" 2>/dev/null
   openssl req -newkey rsa:2048 -nodes -subj "/CN=www.installer-vendor.example" \
     -keyout "$certs/server.key" -out "$certs/server.csr" 2>/dev/null
