@@ -153,7 +153,7 @@ Public Class GEQonlineUpdate
 
     Private Async Function GetLatestUpdate(PMcurrentGEQversion As Double) As Task(Of String)
         Try
-            Dim client = New HttpClient()
+            Using client = New HttpClient()
 
             Dim content = New StringContent(GetJSONstringFrom_API_GEQUPDATE_REQUEST(PMcurrentGEQversion), Encoding.UTF8, "application/json")
 
@@ -173,6 +173,7 @@ Public Class GEQonlineUpdate
             Else
                 Throw New GEQonlineUpdateException(_clientHash, "POST request finished with no success: " + response.ReasonPhrase, response.StatusCode)
             End If
+            End Using
 
         Catch geqonlineUpdateEx As GEQonlineUpdateException
             Throw

@@ -15,6 +15,7 @@ Public NotInheritable Class RegistryHelper
         Try
             Dim regKey As RegistryKey = Registry.CurrentUser
             regKey = regKey.OpenSubKey(GlobalVars.MyRegpfad & "data", False)
+            Using regKey
             If Not regKey Is Nothing Then
                 ' A missing value gives False and "". A missing key or an error gives False but
                 ' leaves PMwert unchanged.
@@ -28,6 +29,7 @@ Public NotInheritable Class RegistryHelper
             Else
                 Return False
             End If
+            End Using
 
         Catch ex As Exception
             Return False
@@ -43,6 +45,7 @@ Public NotInheritable Class RegistryHelper
             ' Opened read-only; the path depends on MyRegpfad, so the c:\prog.wri marker switches
             ' to another branch.
             regKey = regKey.OpenSubKey(GlobalVars.MyRegpfad & PMsubPath, False)
+            Using regKey
             If Not regKey Is Nothing Then
                 If regKey.GetValue(PMkey) Is Nothing Then
                     PMwert = ""
@@ -54,6 +57,7 @@ Public NotInheritable Class RegistryHelper
             Else
                 Return False
             End If
+            End Using
 
         Catch ex As Exception
             Return False

@@ -85,7 +85,7 @@ Public NotInheritable Class SetupDownloadHelper
         End Try
         _TimerAsync = Nothing
         _downloadStartUpTime = Nothing
-        '_TimoutOccured just for Info and not unset (keep for hints)
+        '_TimoutOccured just for Info and not unset here (keep for hints until the next download)
     End Sub
 
     Public Shared Sub CancelAsyncDownload()
@@ -122,6 +122,7 @@ Public NotInheritable Class SetupDownloadHelper
     ''' <returns></returns>
     Public Shared Async Function DownloadTaskAsync(downloadURL As Uri, destinationFilePath As String, progressChangedHandler As DownloadProgressChangedEventHandler, downloadCompletedHandler As AsyncCompletedEventHandler) As Task
         _TWebClient = New TimeoutWebClient(TIMEOUTMS)
+        _TimoutOccured = False
         _downloadStartUpTime = Now
         _ProgressChangedHandler = progressChangedHandler
         _DownloadCompletedHandler = downloadCompletedHandler
