@@ -27,12 +27,12 @@ Public Class InstallerForm
                 ' Bytes are shown as whole megabytes, e.g. 52,428,800 bytes gives 50.
                 Dim mb As Long = Math.Round(e.TotalBytesToReceive / 1024 / 1024)
                 ' Passing True keeps the frequent progress updates out of the log.
-                Me.ShowStatusInfo($"{"Installationsdatei"} wird heruntergeladen ... {mb} MB @ {Math.Round(SetupDownloadHelper.DownloadSpeed, 1)} MB/s", True)
+                Me.ShowStatusInfo($"{GlobalVars.TXT_INSTALLFILE} wird heruntergeladen ... {mb} MB @ {Math.Round(SetupDownloadHelper.DownloadSpeed, 1)} MB/s", True)
                 Me.ProgressBarMain.Value = e.ProgressPercentage
                 Me.ProgressBarMain.Style = ProgressBarStyle.Continuous
             Catch ex As Exception
                 _progressBarUpdateFailed = True
-                Me.ShowStatusInfo($"{"Installationsdatei"} wird heruntergeladen ...", True)
+                Me.ShowStatusInfo($"{GlobalVars.TXT_INSTALLFILE} wird heruntergeladen ...", True)
                 Me.ProgressBarMain.MarqueeAnimationSpeed = 50
                 Me.ProgressBarMain.Style = ProgressBarStyle.Marquee
             End Try
@@ -124,21 +124,21 @@ Public Class InstallerForm
             Me._installer.RunSetupExecutable()
             Me.Close()
         Catch setupex As IxreLinSetupException
-            Me.ShowStatusInfo($"{"LORDARIA Installation"} nicht erfolgreich.{vbCrLf}Bitte {My.Application.Info.Title} neu starten oder Mail an office@vendor.example senden.")
+            Me.ShowStatusInfo($"{GlobalVars.TXT_GEQINSTALL} nicht erfolgreich.{vbCrLf}Bitte {My.Application.Info.Title} neu starten oder Mail an office@vendor.example senden.")
             LOG(setupex)
             Me.ShowError("Setup Fehler - " & setupex.Message)
         Catch geqex As IxreLinException
-            Me.ShowStatusInfo($"Download nicht möglich.{vbCrLf}Bitte senden Sie ein Mail an office@vendor.example")
+            Me.ShowStatusInfo(GlobalVars.TXT_DOWNLOADFAILED)
             LOG(geqex)
             Me.ShowError("Fehler: " & geqex.Message)
         Catch webex As WebException
-            Me.ShowStatusInfo($"Download nicht möglich.{vbCrLf}Bitte senden Sie ein Mail an office@vendor.example")
+            Me.ShowStatusInfo(GlobalVars.TXT_DOWNLOADFAILED)
             LOG(webex)
             Me.ShowError("Netzwerkfehler - " & webex.Message)
         Catch onlineEx As GEQonlineException
-            Me.ShowStatusInfo($"Download nicht möglich.{vbCrLf}Bitte senden Sie ein Mail an office@vendor.example")
+            Me.ShowStatusInfo(GlobalVars.TXT_DOWNLOADFAILED)
             LOG(onlineEx)
-            Me.ShowError($"LORDARIA Online meldet: Fehlercode {Integer.Parse(CStr(CInt(onlineEx.StatusCode)))} ({onlineEx.StatusCode})")
+            Me.ShowError($"LORDARIA Online meldet: Fehlercode {CInt(onlineEx.StatusCode)} ({onlineEx.StatusCode})")
         Catch ex As Exception
             Me.ShowStatusInfo("Vorgang abgebrochen.")
             LOG(ex)
