@@ -40,8 +40,6 @@ Public Class TimeoutWebClient
     ''' <remarks></remarks>
     Public Sub New()
         MyBase.New()
-        ' Timeout returns _Timeout, so this keeps the 20000 ms default.
-        _Timeout = Timeout
         UseDefaultCredentials = True
         Me.Proxy = WebRequest.DefaultWebProxy
     End Sub
