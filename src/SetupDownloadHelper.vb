@@ -157,23 +157,22 @@ Public NotInheritable Class SetupDownloadHelper
 
     Public Shared Async Function CheckInternetConnectionAsync(checkurl As String) As Task(Of Boolean)
         Dim _InternetOK As Boolean = False
-        Dim _loccheckurl As String = checkurl
         Dim _StreamTaskTimeout As Task(Of Stream)
 
         'Track Progress bar: https://docs.microsoft.com/en-us/dotnet/visual-basic/developing-apps/programming/computer-resources/how-to-track-download-progress
         'Cancel Event
         'Copy-Paste from Stackoverflow: https://stackoverflow.com/questions/32520524/webclient-opentaskasync-reading-cancellation-logic
-        Dim _TWebClient As TimeoutWebClient
+        Dim webClient As TimeoutWebClient
         Try
-            _TWebClient = New TimeoutWebClient(TIMEOUTMS)
-            Using _TWebClient
+            webClient = New TimeoutWebClient(TIMEOUTMS)
+            Using webClient
                 Try
-                    _StreamTaskTimeout = _TWebClient.OpenReadTaskAsync(_loccheckurl)
+                    _StreamTaskTimeout = webClient.OpenReadTaskAsync(checkurl)
                     'Timeout after 5 seconds
                     Dim completedTask As Task = Await Task.WhenAny(_StreamTaskTimeout, Task.Delay(5000))
                     If Not _StreamTaskTimeout Is completedTask Then
-                        _TWebClient.CancelAsync()
-                        Throw New WebException($"{_loccheckurl} nicht verfügbar (timeout).", WebExceptionStatus.Timeout)
+                        webClient.CancelAsync()
+                        Throw New WebException($"{checkurl} nicht verfügbar (timeout).", WebExceptionStatus.Timeout)
                     End If
                     Using _Stream As Stream = _StreamTaskTimeout.Result
                         _InternetOK = True
